@@ -77,10 +77,10 @@ Namespace RalmeLix
                 link.IconLocation = target & ",0"
                 link.Description = "Starts the latest ZenviNor programs, the installed EPLAN versions and your own shortcuts."
                 link.Save()
-                Runtime.InteropServices.Marshal.FinalReleaseComObject(link)
+                If Runtime.InteropServices.Marshal.IsComObject(link) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(link)
             Finally
                 ' The shell is released even when creating or saving the link throws.
-                Runtime.InteropServices.Marshal.FinalReleaseComObject(shell)
+                If Runtime.InteropServices.Marshal.IsComObject(shell) Then Runtime.InteropServices.Marshal.FinalReleaseComObject(shell)
             End Try
         End Sub
 

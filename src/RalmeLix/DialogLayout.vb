@@ -29,7 +29,7 @@ Friend NotInheritable Class DialogLayout
         table.SetColumnSpan(sectionLabel, 3)
     End Sub
 
-    Public Shared Sub AddField(ByVal table As TableLayoutPanel, ByVal caption As String, ByVal field As Control, ByVal action As Control)
+    Public Shared Sub AddField(ByVal table As TableLayoutPanel, ByVal caption As String, ByVal field As Control, Optional ByVal action As Control = Nothing)
         AddRow(table, 38)
         Dim rowIndex = table.RowCount - 1
         Dim captionLabel As New Label With {

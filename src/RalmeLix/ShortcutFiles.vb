@@ -19,10 +19,10 @@ Public NotInheritable Class ShortcutFiles
             Dim workingDirectory = If(Directory.Exists(target), target, Path.GetDirectoryName(target))
             If Not String.IsNullOrEmpty(workingDirectory) Then link.WorkingDirectory = workingDirectory
             link.Save()
-            Marshal.FinalReleaseComObject(link)
+            If Marshal.IsComObject(link) Then Marshal.FinalReleaseComObject(link)
         Finally
             ' The shell COM object is released on every path, including a failed Save.
-            Marshal.FinalReleaseComObject(shell)
+            If Marshal.IsComObject(shell) Then Marshal.FinalReleaseComObject(shell)
         End Try
         Return linkPath
     End Function
@@ -33,9 +33,9 @@ Public NotInheritable Class ShortcutFiles
             Dim link = shell.CreateShortcut(linkPath)
             link.Arguments = arguments.Trim()
             link.Save()
-            Marshal.FinalReleaseComObject(link)
+            If Marshal.IsComObject(link) Then Marshal.FinalReleaseComObject(link)
         Finally
-            Marshal.FinalReleaseComObject(shell)
+            If Marshal.IsComObject(shell) Then Marshal.FinalReleaseComObject(shell)
         End Try
     End Sub
 
@@ -55,10 +55,10 @@ Public NotInheritable Class ShortcutFiles
             Try
                 Dim link = shell.CreateShortcut(linkPath)
                 Dim target As String = link.TargetPath
-                Marshal.FinalReleaseComObject(link)
+                If Marshal.IsComObject(link) Then Marshal.FinalReleaseComObject(link)
                 Return If(target, String.Empty)
             Finally
-                Marshal.FinalReleaseComObject(shell)
+                If Marshal.IsComObject(shell) Then Marshal.FinalReleaseComObject(shell)
             End Try
         Catch
             Return String.Empty
