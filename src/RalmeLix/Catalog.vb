@@ -562,8 +562,9 @@ Public NotInheritable Class Catalog
     Private Shared Function ParseVersion(ByVal text As String) As System.Version
         Dim number As System.Version = Nothing
         ' Never Nothing: text that does not parse gives 0.0, which sorts last in the descending
-        ' orders.
-        Return If(System.Version.TryParse(text, number), number, New System.Version(0, 0))
+        ' orders. A bare year such as "2024" has no dot, which TryParse refuses, so it is read as
+        ' 2024.0.
+        Return If(System.Version.TryParse(text, number) OrElse System.Version.TryParse(text & ".0", number), number, New System.Version(0, 0))
     End Function
 
     Private Shared Function BuildDetail(ByVal exe As String) As String

@@ -98,10 +98,11 @@ Public NotInheritable Class Make
     End Function
 
     ''' <summary>A signed status file: an activation, or a blacklist with kind EplanRevocations.</summary>
-    Public Shared Function Status(ByVal licenseId As String, ByVal revision As Integer, ByVal expires As String, Optional kind As String = "EplanActivation") As String
+    Public Shared Function Status(ByVal licenseId As String, ByVal revision As Integer, ByVal expires As String,
+                                  Optional kind As String = "EplanActivation", Optional packageHash As String = "") As String
         Return "ZENVINOR-EPLAN-SIGNED-STATUS-V1" & vbLf &
             Base64Url("<" & kind & "><LicenseId>" & licenseId & "</LicenseId><Revision>" & revision.ToString() & "</Revision>" &
-                      "<ExpiresAt>" & expires & "</ExpiresAt></" & kind & ">") & vbLf & "c2lnbmF0dXJl" & vbLf
+                      "<ExpiresAt>" & expires & "</ExpiresAt><PackageHash>" & packageHash & "</PackageHash></" & kind & ">") & vbLf & "c2lnbmF0dXJl" & vbLf
     End Function
 
     ''' <summary>An installed licensed module with its activations, as InstallModule leaves it.</summary>
@@ -203,6 +204,11 @@ Public NotInheritable Class Ui
         Raise(control, method, New MouseEventArgs(button, If(method = "OnMouseDoubleClick", 2, 1), 5, 5, 0))
     End Sub
 
+    ''' <summary>Drops data on the control, as a drag from Explorer or a browser ends.</summary>
+    Public Shared Sub Drop(ByVal control As Control, ByVal data As DataObject)
+        Raise(control, "OnDragDrop", New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy))
+    End Sub
+
     ''' <summary>Right-clicks the control and clicks the menu item that starts with text in the menu that opens.</summary>
     Public Shared Sub Menu(ByVal form As Form, ByVal control As Control, ByVal menuField As String, ByVal text As String)
         Mouse(control, "OnMouseUp", MouseButtons.Right)
@@ -237,8 +243,9 @@ Public NotInheritable Class Ui
                 End Sub
             timer.Start()
             action()
+            ' Work the action left for the message loop (BeginInvoke) may open dialogs too.
+            Pump()
         End Using
-        Pump()
         Return seen
     End Function
 
