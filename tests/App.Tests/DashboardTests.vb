@@ -199,7 +199,11 @@ Public Class DashboardTests
             Dim shortcuts = home.Folder("shortcuts")
             home.SaveSettings(shortcuts)
             Using form = Ui.OpenDashboard()
-                Ui.Answer(Sub() Ui.Click(form, "New group..."), Ui.Press("Cancel"))
+                Ui.Answer(Sub() Ui.Click(form, "New group..."),
+                          Sub(dialog)
+                              Ui.All(Of TextBox)(dialog).Single().Text = "01 Tools"
+                              Ui.Click(dialog, "Cancel")
+                          End Sub)
                 Assert.Empty(Directory.GetDirectories(shortcuts))
 
                 Dim prompts = Ui.Answer(Sub() Ui.Click(form, "New group..."), Ui.EnterText("01 Tools"))

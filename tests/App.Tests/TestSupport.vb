@@ -228,9 +228,17 @@ Public NotInheritable Class Ui
         Dim before = Application.OpenForms.Cast(Of Form)().ToList()
         Dim handled As New HashSet(Of Form)
         Dim pending As New Queue(Of Action(Of Form))(answers)
+        ' A dialog that is still open after this (an answer that did not close it) is closed, so a
+        ' broken job fails its test instead of waiting for ever.
+        Dim deadline = DateTime.Now.AddSeconds(20)
         Using timer As New Timer With {.Interval = 100}
             AddHandler timer.Tick,
                 Sub()
+                    If DateTime.Now > deadline Then
+                        For Each open In Application.OpenForms.Cast(Of Form)().Where(Function(candidate) Not before.Contains(candidate)).ToList()
+                            open.Close()
+                        Next
+                    End If
                     For Each open In Application.OpenForms.Cast(Of Form)().ToList()
                         If before.Contains(open) OrElse handled.Contains(open) OrElse Not open.Visible Then Continue For
                         handled.Add(open)
