@@ -290,7 +290,7 @@ Public Class DashboardTests
             home.SaveSettings(home.Folder("shortcuts"))
             Using form = Ui.OpenDashboard()
                 Dim drop = Sub(data As DataObject) Ui.Drop(Ui.Header(form, "Tools"), data)
-                drop(New DataObject(DataFormats.FileDrop, New String() {dropped}))
+                Assert.Empty(Ui.Answer(Sub() drop(New DataObject(DataFormats.FileDrop, New String() {dropped}))))
                 Assert.Equal(dropped, ShortcutFiles.GetLinkTarget(Path.Combine(tools, "Plot.lnk")))
                 Assert.Equal("Plot", Ui.Tiles(form).Single().Item.Title)
 
