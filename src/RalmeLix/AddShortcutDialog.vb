@@ -129,7 +129,8 @@ Public NotInheritable Class AddShortcutDialog
                             fileDialog.Title = "Program or file for the shortcut"
                             fileDialog.Filter = "Programs (*.exe;*.bat;*.cmd;*.lnk)|" &
                                                 "*.exe;*.bat;*.cmd;*.lnk|All files (*.*)|*.*"
-                            fileDialog.DereferenceLinks = True
+                            ' A chosen .lnk stays a .lnk, so it is copied with its stored arguments.
+                            fileDialog.DereferenceLinks = False
                             If fileDialog.ShowDialog(dialog) = DialogResult.OK Then
                                 targetBox.Text = fileDialog.FileName
                             End If
@@ -160,6 +161,8 @@ Public NotInheritable Class AddShortcutDialog
                 End Sub
 
             Dim tips As New ToolTip()
+            ' The tooltip belongs to no container, so it goes with the dialog.
+            AddHandler dialog.Disposed, Sub() tips.Dispose()
             tips.SetToolTip(browseTarget, "Choose the program, file or folder")
             tips.SetToolTip(
                 argumentsBox,

@@ -1012,8 +1012,16 @@ Public Class DashboardForm
                 MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then
                 Return False
             End If
-            ' After creating the folder, the reload also starts watching it.
-            Directory.CreateDirectory(folder)
+            ' After creating the folder, the reload also starts watching it. A drive that is
+            ' offline is reported instead of ending the action.
+            Try
+                Directory.CreateDirectory(folder)
+            Catch ex As Exception
+                MessageBox.Show(Me, "The shortcuts folder could not be created:" & Environment.NewLine & folder &
+                                Environment.NewLine & ex.Message, "RalmeLix",
+                                MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Return False
+            End Try
             ReloadShortcuts()
             RebuildView()
             Return True

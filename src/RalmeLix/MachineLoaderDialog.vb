@@ -37,6 +37,8 @@ Namespace RalmeLix
             ' -------------------------------------------------------------------------------------------------
             Dim root As TableLayoutPanel = DialogLayout.CreateTable()
             Dim tips As New ToolTip()
+            ' The tooltip belongs to no container, so it goes with the dialog.
+            AddHandler host.Disposed, Sub() tips.Dispose()
 
             ' -------------------------------------------------------------------------------------------------
             ' This computer (identity and the loader script's path)
@@ -154,15 +156,19 @@ Namespace RalmeLix
                 })
             Catch ex As Exception
                 ' If the mail program cannot be opened, the info still goes to the clipboard. A
-                ' clipboard failure here is swallowed so the message below still appears.
+                ' clipboard failure here changes the message below but does not stop it.
+                Dim copied As Boolean = True
                 Try
                     Clipboard.SetText(String.Join(Environment.NewLine, MachineInfo.GetInfoLines(settings)))
                 Catch
+                    copied = False
                 End Try
                 MessageBox.Show(owner,
                     "No mail program could be opened (" & ex.Message & ")." &
                     Environment.NewLine & Environment.NewLine &
-                    "The machine info is on the clipboard: paste it in a mail to " & settings.LicenseMailTo & ".",
+                    If(copied, "The machine info is on the clipboard: paste it in a mail to ",
+                       "The machine info could not be copied either: use Copy, then paste it in a mail to ") &
+                    settings.LicenseMailTo & ".",
                     "Machine & Loader", MessageBoxButtons.OK, MessageBoxIcon.Information)
             End Try
         End Sub

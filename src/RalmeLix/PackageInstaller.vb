@@ -588,8 +588,11 @@ Namespace RalmeLix
         Private Shared Sub DeletePrevious(ByVal installFolder As String, ByVal folderName As String, Optional ByVal keep As String = Nothing)
             Dim previousParent As String = System.IO.Path.Combine(installFolder, PreviousFolderName)
             If System.IO.Directory.Exists(previousParent) Then
-                ' Only backups of this folder name match the <folder>_* pattern.
+                ' Backups of this folder name match the <folder>_* pattern; one that also matches
+                ' another folder here, such as <folder>_Pro, is that folder's backup and stays.
+                Dim others As String() = System.IO.Directory.GetDirectories(installFolder, folderName & "_*")
                 For Each stale As String In System.IO.Directory.GetDirectories(previousParent, folderName & "_*")
+                    If others.Any(Function(other) System.IO.Path.GetFileName(stale).StartsWith(System.IO.Path.GetFileName(other) & "_", StringComparison.OrdinalIgnoreCase)) Then Continue For
                     If keep Is Nothing OrElse Not String.Equals(stale, keep, StringComparison.OrdinalIgnoreCase) Then
                         DeleteQuietly(stale)
                     End If
@@ -1181,6 +1184,13 @@ Namespace RalmeLix
                     Catch
                     End Try
                 Next
+                ' A new module file under another name goes again, so the folder keeps one module.
+                If Not oldZips.Any(Function(oldZip) String.Equals(System.IO.Path.GetFileName(oldZip), fileName, StringComparison.OrdinalIgnoreCase)) Then
+                    Try
+                        System.IO.File.Delete(System.IO.Path.Combine(info.TargetFolder, fileName))
+                    Catch
+                    End Try
+                End If
                 Throw New InvalidOperationException(info.Program & " was not installed: a file is in use or cannot be written (" & ex.Message & ")." &
                     Environment.NewLine & info.TargetFolder, ex)
             End Try
@@ -1202,7 +1212,8 @@ Namespace RalmeLix
                 Using archive As System.IO.Compression.ZipArchive = System.IO.Compression.ZipFile.OpenRead(zipPath)
                     ' Only a manifest at the zip root marks a module zip, and any read failure
                     ' means a normal package.
-                    Dim entry As System.IO.Compression.ZipArchiveEntry = archive.GetEntry(ManifestName)
+                    Dim entry As System.IO.Compression.ZipArchiveEntry = archive.Entries.FirstOrDefault(
+                        Function(candidate) String.Equals(candidate.FullName, ManifestName, StringComparison.OrdinalIgnoreCase))
                     If entry Is Nothing Then Return False
 
                     Dim packageType As String = Nothing

@@ -182,6 +182,8 @@ Public NotInheritable Class SettingsDialog
 
             ' --- tooltips (dark style like ZenviNor) ---
             Dim toolTip As New ToolTip()
+            ' The tooltip belongs to no container, so it goes with the dialog.
+            AddHandler dialog.Disposed, Sub() toolTip.Dispose()
             toolTip.SetToolTip(startMenuCheck, AppShortcuts.GetStartMenuLink())
             toolTip.SetToolTip(desktopCheck, AppShortcuts.GetDesktopLink())
             toolTip.SetToolTip(licenseMailBox, "Machine & Loader... > Send by mail sends the machine info (company, user, computer, Machine ID) to this address, with owner@vendor.example in CC. Empty = licenses@vendor.example.")

@@ -468,6 +468,13 @@ Public Class DashboardTests
                 Assert.True(Directory.Exists(shortcuts))
                 Assert.Contains("▼  MY SHORTCUTS", Ui.Rows(form))
             End Using
+            ' A folder that cannot be made (here below a file, as on an offline drive) is reported.
+            File.WriteAllText(Path.Combine(home.Root, "file.txt"), String.Empty)
+            home.SaveSettings(Path.Combine(home.Root, "file.txt", "links"))
+            Using form = Ui.OpenDashboard()
+                Dim seen = Ui.Answer(Sub() Ui.Click(form, "Open shortcuts folder"), Ui.Press("Yes"))
+                Assert.Contains("The shortcuts folder could not be created:", seen.Last())
+            End Using
         End Using
     End Sub
 
