@@ -193,12 +193,11 @@ Namespace RalmeLix
                                             ByVal installFolder As String,
                                             ByVal scriptRoot As String) As PackageInfo
 
-            Dim iniPrefix As String = prefix
-            Dim package As PackageInfo = New PackageInfo() With {.ZipPrefix = iniPrefix}
+            Dim package As PackageInfo = New PackageInfo() With {.ZipPrefix = prefix}
 
             ' The manifest counts only when it sits directly in the root folder, not deeper.
             Dim ini As System.IO.Compression.ZipArchiveEntry =
-                files.FirstOrDefault(Function(entry) String.Equals(entry.FullName.Replace("\"c, "/"c), iniPrefix & ManifestName, StringComparison.OrdinalIgnoreCase))
+                files.FirstOrDefault(Function(entry) String.Equals(entry.FullName.Replace("\"c, "/"c), prefix & ManifestName, StringComparison.OrdinalIgnoreCase))
             Dim values As Dictionary(Of String, String) = New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
             If ini IsNot Nothing Then
@@ -224,16 +223,16 @@ Namespace RalmeLix
             package.Exe = (If(package.Exe, String.Empty)).Trim()
 
             Dim programExes As List(Of System.IO.Compression.ZipArchiveEntry) =
-                files.Where(Function(entry) IsExe(entry) AndAlso FolderOf(entry.FullName) = iniPrefix).ToList()
+                files.Where(Function(entry) IsExe(entry) AndAlso FolderOf(entry.FullName) = prefix).ToList()
             Dim zipBase As String = System.IO.Path.GetFileNameWithoutExtension(zipPath)
-            Dim folderBase As String = iniPrefix.TrimEnd("/"c)
+            Dim folderBase As String = prefix.TrimEnd("/"c)
             folderBase = folderBase.Substring(folderBase.LastIndexOf("/"c) + 1)
 
             ' Without an Exe name one of the folder's exes is chosen: the one
             ' whose name matches the program name, else the largest.
             If package.Exe.Length = 0 Then
                 If programExes.Count = 0 Then
-                    Throw New InvalidOperationException("No .exe in the package folder '" & iniPrefix &
+                    Throw New InvalidOperationException("No .exe in the package folder '" & prefix &
                         "' of " & System.IO.Path.GetFileName(zipPath))
                 End If
                 ' Normalize keeps letters and digits in lower case, so a program E-Projekt matches
@@ -249,13 +248,13 @@ Namespace RalmeLix
             ' The program's exe holds the version and name.
             Dim exeEntry As System.IO.Compression.ZipArchiveEntry =
                 files.FirstOrDefault(Function(entry) String.Equals(entry.FullName.Replace("\"c, "/"c),
-                    iniPrefix & package.Exe.Replace("\"c, "/"c),
+                    prefix & package.Exe.Replace("\"c, "/"c),
                     StringComparison.OrdinalIgnoreCase))
             ' Exe= may name a path below the root; its backslashes were turned into zip slashes
             ' for the lookup.
             If exeEntry Is Nothing Then
                 Throw New InvalidOperationException("The exe '" & package.Exe &
-                    "' named in zenvinor-package.ini is not in the package (" & iniPrefix & ").")
+                    "' named in zenvinor-package.ini is not in the package (" & prefix & ").")
             End If
             ' The exe is extracted to read its version resource only when Program= or Version= is
             ' missing.
@@ -812,7 +811,7 @@ Namespace RalmeLix
 
                     Dim lines As List(Of String) = New List(Of String)()
                     lines.Add("; Installed by the RalmeLix for this user. Script folder: " & package.TargetFolder)
-                    lines.Add("Type=EplanScript")
+                    lines.Add("Type=" & ScriptType)
                     lines.Add("Program=" & package.Program)
                     lines.Add("Version=" & package.Version)
                     lines.Add("Script=" & package.Script)
@@ -938,7 +937,7 @@ Namespace RalmeLix
         End Function
 
         ''' <summary>
-        '''     Reads a signed ZenviNor status file (P0096): kind (Activation,
+        '''     Reads a signed ZenviNor status file: kind (Activation,
         '''     Revocations or another), license and product, revision, validity
         '''     and the hash of the package it belongs to. The installer does not
         '''     check the signature; that belongs to the loader.
@@ -1123,7 +1122,7 @@ Namespace RalmeLix
             System.IO.Directory.CreateDirectory(info.TargetFolder)
             ' The old module files are listed before the new one is copied, so the list never
             ' includes the new file.
-            Dim oldZips As List(Of String) = System.IO.Directory.GetFiles(info.TargetFolder, "*.kds").ToList()
+            Dim oldModules As List(Of String) = System.IO.Directory.GetFiles(info.TargetFolder, "*.kds").ToList()
 
             ' Installing a module from its own module folder would copy the file onto itself, so
             ' it is refused.
@@ -1135,12 +1134,12 @@ Namespace RalmeLix
 
             ' The installed module files are backed up to _Previous before they
             ' are replaced.
-            If oldZips.Count > 0 Then
+            If oldModules.Count > 0 Then
                 System.IO.Directory.CreateDirectory(previous)
-                For Each oldZip As String In oldZips
+                For Each oldModule As String In oldModules
                     ' Backups are copies; the installed files stay in place until they are
                     ' overwritten or deleted below.
-                    System.IO.File.Copy(oldZip, System.IO.Path.Combine(previous, System.IO.Path.GetFileName(oldZip)), True)
+                    System.IO.File.Copy(oldModule, System.IO.Path.Combine(previous, System.IO.Path.GetFileName(oldModule)), True)
                 Next
             End If
 
@@ -1154,14 +1153,14 @@ Namespace RalmeLix
 
                 ' Old module files with another name are removed; their copies
                 ' stay in _Previous.
-                For Each oldZip As String In oldZips
+                For Each oldModule As String In oldModules
                     ' A same-named old file was already overwritten by the copy above.
-                    If Not String.Equals(System.IO.Path.GetFileName(oldZip), fileName, StringComparison.OrdinalIgnoreCase) Then System.IO.File.Delete(oldZip)
+                    If Not String.Equals(System.IO.Path.GetFileName(oldModule), fileName, StringComparison.OrdinalIgnoreCase) Then System.IO.File.Delete(oldModule)
                 Next
 
                 Dim lines As List(Of String) = New List(Of String)()
                 lines.Add("; Installed by the RalmeLix for this user. The ZenviNor Licensed Loader checks and loads this module into EPLAN.")
-                lines.Add("Type=LicensedModule")
+                lines.Add("Type=" & ModuleType)
                 lines.Add("Program=" & info.Program)
                 lines.Add("Version=" & info.Version)
                 lines.Add("Module=" & fileName)
@@ -1175,17 +1174,17 @@ Namespace RalmeLix
             Catch ex As Exception When TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
                 ' A file is in use or cannot be written: the old module files
                 ' come back from _Previous.
-                For Each oldZip As String In oldZips
+                For Each oldModule As String In oldModules
                     ' Only IO and access errors roll back: the copies in _Previous are put back
                     ' over the module files. Restore failures are ignored so the original error is
                     ' reported.
                     Try
-                        System.IO.File.Copy(System.IO.Path.Combine(previous, System.IO.Path.GetFileName(oldZip)), oldZip, True)
+                        System.IO.File.Copy(System.IO.Path.Combine(previous, System.IO.Path.GetFileName(oldModule)), oldModule, True)
                     Catch
                     End Try
                 Next
                 ' A new module file under another name goes again, so the folder keeps one module.
-                If Not oldZips.Any(Function(oldZip) String.Equals(System.IO.Path.GetFileName(oldZip), fileName, StringComparison.OrdinalIgnoreCase)) Then
+                If Not oldModules.Any(Function(oldModule) String.Equals(System.IO.Path.GetFileName(oldModule), fileName, StringComparison.OrdinalIgnoreCase)) Then
                     Try
                         System.IO.File.Delete(System.IO.Path.Combine(info.TargetFolder, fileName))
                     Catch
@@ -1196,7 +1195,7 @@ Namespace RalmeLix
             End Try
 
             ' The backup just made is kept; older backups of this module folder are deleted.
-            If oldZips.Count > 0 Then DeletePrevious(moduleRoot, System.IO.Path.GetFileName(info.TargetFolder), previous)
+            If oldModules.Count > 0 Then DeletePrevious(moduleRoot, System.IO.Path.GetFileName(info.TargetFolder), previous)
             Return info.Program & " " & info.Version &
                 If(info.InstalledVersion.Length > 0, " (was " & info.InstalledVersion & ")", " (new)") &
                 " -> " & info.TargetFolder
@@ -1691,7 +1690,7 @@ Namespace RalmeLix
         End Class
 
         ''' <summary>
-        '''     A signed ZenviNor status file next to a module (P0096): activation
+        '''     A signed ZenviNor status file next to a module: activation
         '''     or blacklist (Revocations), keyed by license id (product id for
         '''     blacklists), revision plus validity. The installer keeps the file
         '''     unchanged next to the module; the signature check belongs to the
