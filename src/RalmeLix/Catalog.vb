@@ -109,7 +109,7 @@ Public NotInheritable Class Catalog
     Public Shared Function ScanInstalled(ByVal installFolder As String) As List(Of DashboardItem)
         Dim items As New List(Of DashboardItem)
         For Each packageFolder In SafeGetDirectories(installFolder).OrderBy(Function(name) name, StringComparer.OrdinalIgnoreCase)
-            Dim iniFile = Path.Combine(packageFolder, "zenvinor-package.ini")
+            Dim iniFile = Path.Combine(packageFolder, PackageInstaller.ManifestName)
             'Folders starting with _ are not installed packages.
             If Path.GetFileName(packageFolder).StartsWith("_", StringComparison.Ordinal) OrElse
                Not File.Exists(iniFile) Then Continue For
@@ -123,7 +123,7 @@ Public NotInheritable Class Catalog
             Dim packageType As String = Nothing
             ' A package without a type key counts as a program; only EplanScript is left out here.
             If fields.TryGetValue("type", packageType) AndAlso
-               String.Equals(packageType.Trim(), "EplanScript", StringComparison.OrdinalIgnoreCase) Then
+               String.Equals(packageType.Trim(), PackageInstaller.ScriptType, StringComparison.OrdinalIgnoreCase) Then
                 Continue For 'EPLAN scripts are not programs
             End If
             Dim programName As String = Nothing
@@ -167,7 +167,7 @@ Public NotInheritable Class Catalog
                 ' IsScriptFolder sits inside the Try, so a folder it cannot check is skipped just
                 ' like an unreadable ini.
                 If Not PackageInstaller.IsScriptFolder(scriptFolder) Then Continue For
-                fields = PackageInstaller.ParseIni(File.ReadAllText(Path.Combine(scriptFolder, "zenvinor-package.ini")))
+                fields = PackageInstaller.ParseIni(File.ReadAllText(Path.Combine(scriptFolder, PackageInstaller.ManifestName)))
             Catch
                 Continue For
             End Try
@@ -194,12 +194,12 @@ Public NotInheritable Class Catalog
                 Environment.NewLine & "Click: show the script and copy its path; load it in EPLAN with Utilities > Scripts > Load. Right-click: Uninstall"
             })
         Next
-        For Each moduleFolder In SafeGetDirectories(Path.Combine(scriptRoot, "Modules")).OrderBy(Function(name) name, StringComparer.OrdinalIgnoreCase)
+        For Each moduleFolder In SafeGetDirectories(Path.Combine(scriptRoot, PackageInstaller.ModuleFolderName)).OrderBy(Function(name) name, StringComparer.OrdinalIgnoreCase)
             If Path.GetFileName(moduleFolder).StartsWith("_", StringComparison.Ordinal) Then Continue For
             Dim fields As Dictionary(Of String, String)
             Try
                 If Not PackageInstaller.IsModuleFolder(moduleFolder) Then Continue For
-                fields = PackageInstaller.ParseIni(File.ReadAllText(Path.Combine(moduleFolder, "zenvinor-package.ini")))
+                fields = PackageInstaller.ParseIni(File.ReadAllText(Path.Combine(moduleFolder, PackageInstaller.ManifestName)))
             Catch
                 Continue For
             End Try
@@ -255,7 +255,7 @@ Public NotInheritable Class Catalog
             Dim targetName = Normalize(installedItem.Title)
             ' Only items without an install folder are candidates, so an installed package never
             ' replaces another installed one. Names are compared after Normalize: "Pelno-Mex Tool"
-            ' matches "zenvinor tool".
+            ' matches "pelno mex tool".
             Dim existing = group.Items.FirstOrDefault(
                 Function(other) other.InstalledFolder.Length = 0 AndAlso
                     Normalize(other.Title) = targetName)
@@ -326,7 +326,7 @@ Public NotInheritable Class Catalog
     End Function
 
     Private Shared Function Normalize(ByVal text As String) As String
-        ' Keeps letters and digits only, in lower case: "Pelno-Mex Tool_2" gives "zenvinortool2".
+        ' Keeps letters and digits only, in lower case: "Pelno-Mex Tool_2" gives "pelnomextool2".
         Return New String(text.Where(Function(character) Char.IsLetterOrDigit(character)).ToArray()).ToLowerInvariant()
     End Function
 
