@@ -749,7 +749,7 @@ Public Class DashboardForm
             For verticalIndex = 0 To items.GroupBy(Function(cell) cell.GridColumn).Max(Function(cell) cell.Count()) - 1
                 Dim headerLabel As New Label()
                 headerLabel.AutoSize = False
-                headerLabel.Size = New Size(56, 108)
+                headerLabel.Size = New Size(56, DashboardTile.TileHeight)
                 headerLabel.Margin = New Padding(0, 0, 8, 8)
                 headerLabel.TextAlign = ContentAlignment.MiddleLeft
                 headerLabel.ForeColor = ZenvinorUiTheme.MutedTextColor
@@ -766,7 +766,7 @@ Public Class DashboardForm
                         lastControl = AddTile(cellItems(verticalIndex), group)
                     Else
                         Dim filler As New Panel()
-                        filler.Size = New Size(132, 108)
+                        filler.Size = New Size(DashboardTile.TileWidth, DashboardTile.TileHeight)
                         filler.Margin = New Padding(0, 0, 8, 8)
                         filler.BackColor = ZenvinorUiTheme.WindowBackColor
                         lastControl = AddGridFiller(filler, group)
@@ -1330,7 +1330,7 @@ Public Class DashboardForm
     ' activation into the module root. The signature and the license are
     ' checked by the ZenviNor Licensed Loader at the next EPLAN start.
     Private Function InstallModulePackage(ByVal packagePath As String) As Boolean
-        Dim installRoot = PackageInstaller.DefaultModuleRoot()
+        Dim moduleRoot = PackageInstaller.DefaultModuleRoot()
         Dim isZip = packagePath.EndsWith(".zip", StringComparison.OrdinalIgnoreCase)
         ' staging starts as Nothing and is handed to ReadModuleZip. DeleteStaging runs on a read
         ' failure and in the outer Finally, so every path through this method cleans up, including
@@ -1338,10 +1338,10 @@ Public Class DashboardForm
         Dim staging As String = Nothing
         Dim package As PackageInstaller.ModuleInfo
         Try
-            package = If(isZip, PackageInstaller.ReadModuleZip(packagePath, installRoot, staging),
-                                PackageInstaller.ReadModule(packagePath, installRoot))
+            package = If(isZip, PackageInstaller.ReadModuleZip(packagePath, moduleRoot, staging),
+                                PackageInstaller.ReadModule(packagePath, moduleRoot))
         Catch ex As Exception
-            PackageInstaller.DeleteStaging(staging, installRoot)
+            PackageInstaller.DeleteStaging(staging, moduleRoot)
             MessageBox.Show(Me, "This file cannot be installed as a ZenviNor module:" & Environment.NewLine &
                             Path.GetFileName(packagePath) & Environment.NewLine & Environment.NewLine & ex.Message &
                             Environment.NewLine & Environment.NewLine &
@@ -1388,7 +1388,7 @@ Public Class DashboardForm
             End If
             Cursor = Cursors.WaitCursor
             Try
-                SetStatus("Installed: " & PackageInstaller.InstallModule(package.SourceFile, installRoot, package.StatusFiles) &
+                SetStatus("Installed: " & PackageInstaller.InstallModule(package.SourceFile, moduleRoot, package.StatusFiles) &
                           If(package.StatusFiles.Count > 0, ", with " & package.StatusFiles.Count.ToString() & " activation file(s)", String.Empty) &
                           " - the Licensed Loader loads it at the next EPLAN start (or Manage > Sync scripts).")
                 Return True
@@ -1402,7 +1402,7 @@ Public Class DashboardForm
                 Cursor = Cursors.Default
             End Try
         Finally
-            PackageInstaller.DeleteStaging(staging, installRoot)
+            PackageInstaller.DeleteStaging(staging, moduleRoot)
         End Try
     End Function
 
@@ -1525,7 +1525,7 @@ Public Class DashboardForm
         End If
         ' DragEventArgs gives X and Y in screen coordinates; FindDropFolder converts them to panel
         ' coordinates itself.
-        Dim group = FindDropFolder(DirectCast(sender, Control), New Point(e.X, e.Y))
+        Dim dropFolder = FindDropFolder(DirectCast(sender, Control), New Point(e.X, e.Y))
         Dim copied As New List(Of String)()
         Try
             If files.Length > 0 Then
@@ -1536,7 +1536,7 @@ Public Class DashboardForm
                     If (extension = ".lnk" OrElse extension = ".url") AndAlso File.Exists(droppedFile) Then
                         ' UniquePath picks a free name in the target folder, so File.Copy, which
                         ' does not overwrite by default, does not fail on a name clash.
-                        Dim copy = ShortcutFiles.UniquePath(group, Path.GetFileNameWithoutExtension(droppedFile), extension)
+                        Dim copy = ShortcutFiles.UniquePath(dropFolder, Path.GetFileNameWithoutExtension(droppedFile), extension)
                         File.Copy(droppedFile, copy)
                         copied.Add(copy)
                     Else
@@ -1549,7 +1549,7 @@ Public Class DashboardForm
                         If String.IsNullOrEmpty(name) Then
                             name = droppedFile.TrimEnd("\"c)
                         End If
-                        copied.Add(ShortcutFiles.CreateLink(group, name, droppedFile, String.Empty))
+                        copied.Add(ShortcutFiles.CreateLink(dropFolder, name, droppedFile, String.Empty))
                     End If
                 Next
             Else
@@ -1559,10 +1559,10 @@ Public Class DashboardForm
                 If String.IsNullOrWhiteSpace(name) Then
                     Return
                 End If
-                copied.Add(ShortcutFiles.CreateWebLink(group, name, url))
+                copied.Add(ShortcutFiles.CreateWebLink(dropFolder, name, url))
             End If
         Catch ex As Exception
-            MessageBox.Show(Me, "The shortcut could not be added to " & group & ":" & Environment.NewLine &
+            MessageBox.Show(Me, "The shortcut could not be added to " & dropFolder & ":" & Environment.NewLine &
                             ex.Message, "RalmeLix", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
         If copied.Count = 0 Then
@@ -1570,7 +1570,7 @@ Public Class DashboardForm
         End If
         ReloadShortcuts()
         RebuildView()
-        SetStatus($"Added {copied.Count} shortcut(s) to {group}")
+        SetStatus($"Added {copied.Count} shortcut(s) to {dropFolder}")
     End Sub
 
     ' A link dragged from the address bar of a browser arrives as a "URL"
