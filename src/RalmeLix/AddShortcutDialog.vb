@@ -3,7 +3,7 @@ Imports System.Windows.Forms
 
 Namespace RalmeLix
 ''' <summary>
-''' Modal dialog for creating shortcuts: either straight in the Start menu's main
+''' Modal dialog for creating shortcuts: either straight in the shortcuts folder's main
 ''' folder or inside a new or existing group folder. Creates .lnk files for
 ''' programs/files/folders and .url files for web links.
 ''' </summary>
@@ -74,7 +74,7 @@ Public NotInheritable Class AddShortcutDialog
 
             ' Name auto-suggest tracks the target until the user edits the name.
             Dim nameEdited As Boolean = False
-            ' Set around programmatic name updates so the TextChanged handler above does not
+            ' Set around programmatic name updates so the TextChanged handler below does not
             ' mistake a suggestion for a user edit.
             Dim suppressNameSync As Boolean = False
             ' The combo item order must match the numeric values of ShortcutKind, because the

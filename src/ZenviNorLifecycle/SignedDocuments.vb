@@ -127,17 +127,17 @@ Public NotInheritable Class SignedDocuments
         ' The temp file sits next to the target, so Replace or Move stays in one folder. The GUID
         ' keeps concurrent writers apart.
         Dim temp = path & "." & Guid.NewGuid().ToString("N") & ".tmp"
-        Dim committed As Exception = Nothing
+        Dim failure As Exception = Nothing
         Try
             File.WriteAllText(temp, text, New UTF8Encoding(encoderShouldEmitUTF8Identifier:=False))
             ' File.Replace needs an existing target, so a new file is moved into place instead.
             If File.Exists(path) Then File.Replace(temp, path, Nothing) Else File.Move(temp, path)
         Catch ex As Exception
-            committed = ex
+            failure = ex
             Throw
         Finally
             ' After success the temp file has already been moved, so the delete finds nothing.
-            CleanupFile(temp, committed)
+            CleanupFile(temp, failure)
         End Try
     End Sub
 
