@@ -6,7 +6,7 @@ Namespace RalmeLix.Tests
 Public Class DashboardTests
 
     <Fact>
-    Public Sub J1_WindowShowsBuiltInGroupsWithTheirEmptyTexts()
+    Public Sub WindowShowsBuiltInGroupsWithTheirEmptyTexts()
         Using home As New TestHome()
             home.SaveSettings()
             Using form = Ui.OpenDashboard()
@@ -23,7 +23,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J4_ProgramTilesTakeLatestReleaseInstalledPackageAndFolderLinks()
+    Public Sub ProgramTilesTakeLatestReleaseInstalledPackageAndFolderLinks()
         Using home As New TestHome()
             Dim programs = home.Folder("programs")
             Make.Executable(Path.Combine(programs, "Alpha", "Releases", "1.9", "Alpha.exe"))
@@ -42,7 +42,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J5_ScriptsGroupShowsScriptsAndTheActivationOfEachModule()
+    Public Sub ScriptsGroupShowsScriptsAndTheActivationOfEachModule()
         Using home As New TestHome()
             Dim script = home.Folder("config", "ZenviNor", "Tags")
             File.WriteAllText(Path.Combine(script, "Tags.vb"), "' script")
@@ -65,7 +65,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J6_EplanGridStartsVariantsThroughTheirPlatform()
+    Public Sub EplanGridStartsVariantsThroughTheirPlatform()
         Using home As New TestHome()
             Dim eplan = home.Folder("eplan")
             Dim platform = Make.Executable(Path.Combine(eplan, "Platform", "2.9", "Bin", "EPLAN.exe"))
@@ -91,7 +91,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J7_ShortcutsFolderGroupsAndReloadsByItself()
+    Public Sub ShortcutsFolderGroupsAndReloadsByItself()
         Using home As New TestHome()
             Dim shortcuts = home.Folder("shortcuts")
             Dim tool = Make.Executable(Path.Combine(home.Root, "tools", "Draw.exe"))
@@ -119,7 +119,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J8_SearchFiltersStartsFirstMatchAndEscapeClearsThenCloses()
+    Public Sub SearchFiltersStartsFirstMatchAndEscapeClearsThenCloses()
         Using home As New TestHome()
             Dim shortcuts = home.Folder("shortcuts")
             Dim report = Make.Executable(Path.Combine(shortcuts, "report.sh"))
@@ -152,7 +152,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J9_TilesStartTheirTargetAndAVanishedTargetRefreshes()
+    Public Sub TilesStartTheirTargetAndAVanishedTargetRefreshes()
         Using home As New TestHome()
             Dim programs = home.Folder("programs")
             Dim exe = Make.Executable(Path.Combine(programs, "Alpha", "Releases", "1.0", "Alpha.exe"))
@@ -179,7 +179,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J10_TileMenuCopiesPathAndOpensFileLocation()
+    Public Sub TileMenuCopiesPathAndOpensFileLocation()
         Using home As New TestHome()
             Dim shortcuts = home.Folder("shortcuts")
             Dim target = Make.Executable(Path.Combine(home.Root, "tools", "Draw.exe"))
@@ -194,7 +194,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J12_NewRenameAndDeleteGroup()
+    Public Sub NewRenameAndDeleteGroup()
         Using home As New TestHome()
             Dim shortcuts = home.Folder("shortcuts")
             home.SaveSettings(shortcuts)
@@ -223,7 +223,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J13_RenameAndDeleteAShortcut()
+    Public Sub RenameAndDeleteAShortcut()
         Using home As New TestHome()
             Dim shortcuts = home.Folder("shortcuts")
             ShortcutFiles.CreateLink(shortcuts, "Notes", Make.Executable(Path.Combine(home.Root, "tools", "Notes.exe")))
@@ -242,7 +242,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J14_OpenAllAfterOneConfirmationReportsFailures()
+    Public Sub OpenAllAfterOneConfirmationReportsFailures()
         Using home As New TestHome()
             Dim tools = home.Folder("shortcuts", "Tools")
             Dim first = Make.Executable(Path.Combine(tools, "one.sh"))
@@ -260,7 +260,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J15_FoldStateSurvivesARestart()
+    Public Sub FoldStateSurvivesARestart()
         Using home As New TestHome()
             File.WriteAllText(Path.Combine(home.Folder("shortcuts", "01 Tools"), "a.txt"), "x")
             home.SaveSettings(home.Folder("shortcuts"))
@@ -281,7 +281,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J16_DropMakesShortcutsInTheGroupUnderThePointerAndHandsPackagesToTheInstaller()
+    Public Sub DropMakesShortcutsInTheGroupUnderThePointerAndHandsPackagesToTheInstaller()
         Using home As New TestHome()
             Dim tools = home.Folder("shortcuts", "Tools")
             Dim dropped = Make.Executable(Path.Combine(home.Root, "elsewhere", "Plot.exe"))
@@ -305,7 +305,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J19_ModuleZipInstallsWithItsActivationAndAnotherMachinesModuleIsRefused()
+    Public Sub ModuleZipInstallsWithItsActivationAndAnotherMachinesModuleIsRefused()
         Using home As New TestHome()
             Dim kds = Make.SignedModule("Quick Tags", "L-1")
             Dim hash = BitConverter.ToString(Security.Cryptography.SHA256.Create().ComputeHash(Text.Encoding.UTF8.GetBytes(kds))).Replace("-", "")
@@ -330,7 +330,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J20_ActivationGoesIntoItsModulesFolder()
+    Public Sub ActivationGoesIntoItsModulesFolder()
         Using home As New TestHome()
             Dim folder = Make.InstalledModule("Quick Tags", "L-1", Make.Status("L-1", 1, "2020-01-01T00:00:00Z"))
             Dim renewal = Path.Combine(home.Root, "renewal.signed")
@@ -348,7 +348,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J21_UninstallAProgramAndAModule()
+    Public Sub UninstallAProgramAndAModule()
         Using home As New TestHome()
             Dim program = Make.InstalledProgram(PackageInstaller.DefaultInstallFolder(), "Beta", "2.0")
             Dim previous = home.Folder("data", "Programs", "ZenviNor", "_Previous", "Beta_1.0_20260101-000000")
@@ -367,7 +367,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J23_AlwaysOnTopIsRemembered()
+    Public Sub AlwaysOnTopIsRemembered()
         Using home As New TestHome()
             home.SaveSettings()
             Using form = Ui.OpenDashboard()
@@ -383,7 +383,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J25_F1ShowsTheBuiltInHelpWithoutAManual()
+    Public Sub F1ShowsTheBuiltInHelpWithoutAManual()
         Using home As New TestHome()
             home.SaveSettings()
             Using form = Ui.OpenDashboard()
@@ -400,7 +400,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J26_CheckForUpdatesWithoutAndWithAnUnsignedLifecycleConfig()
+    Public Sub CheckForUpdatesWithoutAndWithAnUnsignedLifecycleConfig()
         Dim config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "lifecycle.config")
         Using home As New TestHome()
             home.SaveSettings()
@@ -421,7 +421,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J28_RefreshRescanOnActivationAndWindowBounds()
+    Public Sub RefreshRescanOnActivationAndWindowBounds()
         Using home As New TestHome()
             Dim programs = home.Folder("programs")
             Make.Executable(Path.Combine(programs, "Alpha", "Releases", "1.0", "Alpha.exe"))
@@ -450,7 +450,7 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
-    Public Sub J29_OpenShortcutsFolderCreatesAMissingFolder()
+    Public Sub OpenShortcutsFolderCreatesAMissingFolder()
         Using home As New TestHome()
             Dim shortcuts = Path.Combine(home.Root, "missing")
             home.SaveSettings(shortcuts)

@@ -4,7 +4,7 @@ Namespace RalmeLix.Tests
 Public Class DialogTests
 
     <Fact>
-    Public Sub J11_AddShortcutRefusesAMissingFileAndMakesProgramAndWebLinks()
+    Public Sub AddShortcutRefusesAMissingFileAndMakesProgramAndWebLinks()
         Using home As New TestHome()
             Dim shortcuts = home.Folder("shortcuts")
             Dim program = Make.Executable(Path.Combine(home.Root, "tools", "Draw.exe"))
@@ -35,7 +35,7 @@ Public Class DialogTests
     End Sub
 
     <Fact>
-    Public Sub J22_SettingsAreCheckedAndSavedAndTheStartMenuLinkComesAndGoes()
+    Public Sub SettingsAreCheckedAndSavedAndTheStartMenuLinkComesAndGoes()
         Using home As New TestHome()
             home.SaveSettings()
             Using form = Ui.OpenDashboard()
@@ -65,7 +65,7 @@ Public Class DialogTests
     End Sub
 
     <Fact>
-    Public Sub J24_MachineAndLoaderShowsTheIdentityAndTheLoaderScript()
+    Public Sub MachineAndLoaderShowsTheIdentityAndTheLoaderScript()
         Dim loader = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LicensedLoader.vb")
         Using home As New TestHome()
             Dim settings = home.SaveSettings()

@@ -14,7 +14,7 @@ Public Class HelperTests
     End Function
 
     <Fact>
-    Public Sub J2_HelperWritesErrorAndExitCodeForAScriptPackageAnUnknownCommandAndNoResultFile()
+    Public Sub HelperWritesErrorAndExitCodeForAScriptPackageAnUnknownCommandAndNoResultFile()
         Using home As New TestHome()
             Dim install = home.Folder("install")
             Dim result = Path.Combine(home.Root, "result.txt")
@@ -30,7 +30,7 @@ Public Class HelperTests
     End Sub
 
     <Fact>
-    Public Sub J3_HelperUninstallsAProgramWithItsPreviousVersionButNoScript()
+    Public Sub HelperUninstallsAProgramWithItsPreviousVersionButNoScript()
         Using home As New TestHome()
             Dim install = home.Folder("install")
             Dim program = Make.InstalledProgram(install, "Beta", "2.0")
